@@ -14,7 +14,7 @@ Public Class Calculator
            ' A serie value absent from the context stays 0. CDbl throws on a value it cannot
            ' convert, so one bad entry aborts the whole calculation.
            Dim serieValues As New SerieData
-           If context.SerieValues.ContainsKey("K1val ") Then serieValues.K1val = CDbl(context.SerieValues("K1val "))
+           If context.SerieValues.ContainsKey("K1val") Then serieValues.K1val = CDbl(context.SerieValues("K1val"))
            If context.SerieValues.ContainsKey("K2val") Then serieValues.K2val = CDbl(context.SerieValues("K2val"))
            If context.SerieValues.ContainsKey("K3val") Then serieValues.K3val = CDbl(context.SerieValues("K3val"))
            If context.SerieValues.ContainsKey("PKO2max") Then serieValues.PKO2max = CDbl(context.SerieValues("PKO2max"))
