@@ -14,15 +14,13 @@ Namespace NumericalMethods.Approximation
 
         Public ReadOnly Property Slope As Double
             Get
-                If xValues.Count < 2 Then Return 0
-                Return MathNet.Numerics.Fit.Line(xValues.ToArray(), yValues.ToArray()).Item2
+                Return Line().Slope
             End Get
         End Property
 
         Public ReadOnly Property Intercept As Double
             Get
-                If xValues.Count < 2 Then Return 0
-                Return MathNet.Numerics.Fit.Line(xValues.ToArray(), yValues.ToArray()).Item1
+                Return Line().Intercept
             End Get
         End Property
 
@@ -32,6 +30,11 @@ Namespace NumericalMethods.Approximation
                 Return MathNet.Numerics.Statistics.Correlation.Pearson(xValues, yValues)
             End Get
         End Property
+
+        Private Function Line() As (Intercept As Double, Slope As Double)
+            If xValues.Count < 2 Then Return (0, 0)
+            Return MathNet.Numerics.Fit.Line(xValues.ToArray(), yValues.ToArray())
+        End Function
     End Class
 
 End Namespace
