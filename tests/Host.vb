@@ -1,6 +1,6 @@
 ''' <summary>
-''' Fills a CalculationContext the way the host does and hands it to the calculator through
-''' ICalculator. The same measurements stand in the source, processed and filtered values.
+''' Fills a CalculationContext the way the host does, through the example's Add, and hands it
+''' to the calculator through ICalculator.
 ''' </summary>
 Friend Module Host
     Public Const NoCt As Double = Double.PositiveInfinity
@@ -31,24 +31,6 @@ Friend Module Host
         Add(context, "Sample", 26.72, 24.4)
         Return context
     End Function
-
-    ''' <summary>Adds one replicate of a reagent, or a sample where name is "Sample".</summary>
-    Public Sub Add(context As CalculationContext, name As String, yellow As Double, green As Double)
-        Dim measurement As MeasurementContext = If(name = "Sample", New SampleMeasurementContext, New MeasurementContext)
-        measurement.Points("HCV") = New PointContext
-        For Each channel In {("Yellow", yellow), ("Green", green)}
-            measurement.Points("HCV").Channels(channel.Item1) = New ChannelContext
-            measurement.Points("HCV").Channels(channel.Item1).Values("Ct") = channel.Item2
-        Next
-        For Each values In {context.SourceMeasuredValues, context.ProcessedMeasuredValues, context.FilteredMeasuredValues}
-            If name = "Sample" Then
-                values.Samples.Add(measurement)
-            Else
-                If Not values.ReagentValues.ContainsKey(name) Then values.ReagentValues(name) = New List(Of MeasurementContext)
-                values.ReagentValues(name).Add(measurement)
-            End If
-        Next
-    End Sub
 
     ''' <summary>Sets the Ct values of the first replicate of a reagent, or of the first sample.</summary>
     Public Sub SetCt(context As CalculationContext, name As String, yellow As Double, green As Double)
