@@ -41,9 +41,9 @@ Public Class Calculator
            ' built below.
            Dim srcRunResults As New RunResultsData
 
-           ' A reagent absent from the context, or present with an empty list, leaves its array
-           ' Nothing. ExecuteCalculate reads Nothing as "reagent not on this run".
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.SourceMeasuredValues.ReagentValues("PK1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("PK1").Count > 0) Then
+           ' A reagent absent from the context, or present as Nothing or with an empty list, leaves
+           ' its array Nothing. ExecuteCalculate reads Nothing as "reagent not on this run".
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.SourceMeasuredValues.ReagentValues("PK1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("PK1").Count > 0) Then
                ' Count - 1 is the VB upper bound, so the array holds exactly one entry per
                ' replicate.
                srcRunResults.Reagents.PK1 = New MeasureData(context.SourceMeasuredValues.ReagentValues("PK1").Count - 1) {}
@@ -75,7 +75,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.SourceMeasuredValues.ReagentValues("PK2") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("PK2").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.SourceMeasuredValues.ReagentValues("PK2") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("PK2").Count > 0) Then
                srcRunResults.Reagents.PK2 = New MeasureData(context.SourceMeasuredValues.ReagentValues("PK2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("PK2")
@@ -98,7 +98,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.SourceMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("OKO").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.SourceMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("OKO").Count > 0) Then
                srcRunResults.Reagents.OKO = New MeasureData(context.SourceMeasuredValues.ReagentValues("OKO").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("OKO")
@@ -121,7 +121,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.SourceMeasuredValues.ReagentValues("K1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("K1").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.SourceMeasuredValues.ReagentValues("K1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("K1").Count > 0) Then
                srcRunResults.Reagents.K1 = New MeasureData(context.SourceMeasuredValues.ReagentValues("K1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("K1")
@@ -144,7 +144,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.SourceMeasuredValues.ReagentValues("K2") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("K2").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.SourceMeasuredValues.ReagentValues("K2") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("K2").Count > 0) Then
                srcRunResults.Reagents.K2 = New MeasureData(context.SourceMeasuredValues.ReagentValues("K2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("K2")
@@ -167,7 +167,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.SourceMeasuredValues.ReagentValues("K3") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("K3").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.SourceMeasuredValues.ReagentValues("K3") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("K3").Count > 0) Then
                srcRunResults.Reagents.K3 = New MeasureData(context.SourceMeasuredValues.ReagentValues("K3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("K3")
@@ -190,7 +190,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.SourceMeasuredValues.ReagentValues("B1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("B1").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.SourceMeasuredValues.ReagentValues("B1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("B1").Count > 0) Then
                srcRunResults.Reagents.B1 = New MeasureData(context.SourceMeasuredValues.ReagentValues("B1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("B1")
@@ -213,7 +213,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.SourceMeasuredValues.ReagentValues("B2") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("B2").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.SourceMeasuredValues.ReagentValues("B2") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("B2").Count > 0) Then
                srcRunResults.Reagents.B2 = New MeasureData(context.SourceMeasuredValues.ReagentValues("B2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("B2")
@@ -236,7 +236,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.SourceMeasuredValues.ReagentValues("B3") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("B3").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.SourceMeasuredValues.ReagentValues("B3") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("B3").Count > 0) Then
                srcRunResults.Reagents.B3 = New MeasureData(context.SourceMeasuredValues.ReagentValues("B3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("B3")
@@ -259,7 +259,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+           If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0) Then
                srcRunResults.Reagents.Kminus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.SourceMeasuredValues.ReagentValues("Kminus")
@@ -314,7 +314,7 @@ Public Class Calculator
            ' Processed copy, filled the same way as the source copy.
            Dim processedRunResults As New RunResultsData
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("PK1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("PK1").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("PK1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("PK1").Count > 0) Then
                processedRunResults.Reagents.PK1 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("PK1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("PK1")
@@ -337,7 +337,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("PK2") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("PK2").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("PK2") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("PK2").Count > 0) Then
                processedRunResults.Reagents.PK2 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("PK2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("PK2")
@@ -360,7 +360,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.ProcessedMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("OKO").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.ProcessedMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("OKO").Count > 0) Then
                processedRunResults.Reagents.OKO = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("OKO").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("OKO")
@@ -383,7 +383,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("K1").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("K1").Count > 0) Then
                processedRunResults.Reagents.K1 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("K1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("K1")
@@ -406,7 +406,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K2") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("K2").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K2") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("K2").Count > 0) Then
                processedRunResults.Reagents.K2 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("K2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("K2")
@@ -429,7 +429,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K3") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("K3").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.ProcessedMeasuredValues.ReagentValues("K3") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("K3").Count > 0) Then
                processedRunResults.Reagents.K3 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("K3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("K3")
@@ -452,7 +452,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("B1").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("B1").Count > 0) Then
                processedRunResults.Reagents.B1 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("B1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("B1")
@@ -475,7 +475,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B2") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("B2").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B2") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("B2").Count > 0) Then
                processedRunResults.Reagents.B2 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("B2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("B2")
@@ -498,7 +498,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B3") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("B3").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.ProcessedMeasuredValues.ReagentValues("B3") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("B3").Count > 0) Then
                processedRunResults.Reagents.B3 = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("B3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("B3")
@@ -521,7 +521,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+           If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0) Then
                processedRunResults.Reagents.Kminus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.ProcessedMeasuredValues.ReagentValues("Kminus")
@@ -573,7 +573,7 @@ Public Class Calculator
            ' Filtered copy. This is the one ExecuteCalculate calculates from.
            Dim filteredRunResults As New RunResultsData
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.FilteredMeasuredValues.ReagentValues("PK1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("PK1").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("PK1") AndAlso (context.FilteredMeasuredValues.ReagentValues("PK1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("PK1").Count > 0) Then
                filteredRunResults.Reagents.PK1 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("PK1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("PK1")
@@ -596,7 +596,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.FilteredMeasuredValues.ReagentValues("PK2") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("PK2").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("PK2") AndAlso (context.FilteredMeasuredValues.ReagentValues("PK2") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("PK2").Count > 0) Then
                filteredRunResults.Reagents.PK2 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("PK2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("PK2")
@@ -619,7 +619,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.FilteredMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("OKO").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.FilteredMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("OKO").Count > 0) Then
                filteredRunResults.Reagents.OKO = New MeasureData(context.FilteredMeasuredValues.ReagentValues("OKO").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("OKO")
@@ -642,7 +642,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.FilteredMeasuredValues.ReagentValues("K1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("K1").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K1") AndAlso (context.FilteredMeasuredValues.ReagentValues("K1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("K1").Count > 0) Then
                filteredRunResults.Reagents.K1 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("K1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("K1")
@@ -665,7 +665,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.FilteredMeasuredValues.ReagentValues("K2") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("K2").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K2") AndAlso (context.FilteredMeasuredValues.ReagentValues("K2") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("K2").Count > 0) Then
                filteredRunResults.Reagents.K2 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("K2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("K2")
@@ -688,7 +688,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.FilteredMeasuredValues.ReagentValues("K3") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("K3").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("K3") AndAlso (context.FilteredMeasuredValues.ReagentValues("K3") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("K3").Count > 0) Then
                filteredRunResults.Reagents.K3 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("K3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("K3")
@@ -711,7 +711,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.FilteredMeasuredValues.ReagentValues("B1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("B1").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B1") AndAlso (context.FilteredMeasuredValues.ReagentValues("B1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("B1").Count > 0) Then
                filteredRunResults.Reagents.B1 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("B1").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("B1")
@@ -734,7 +734,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.FilteredMeasuredValues.ReagentValues("B2") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("B2").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B2") AndAlso (context.FilteredMeasuredValues.ReagentValues("B2") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("B2").Count > 0) Then
                filteredRunResults.Reagents.B2 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("B2").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("B2")
@@ -757,7 +757,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.FilteredMeasuredValues.ReagentValues("B3") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("B3").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("B3") AndAlso (context.FilteredMeasuredValues.ReagentValues("B3") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("B3").Count > 0) Then
                filteredRunResults.Reagents.B3 = New MeasureData(context.FilteredMeasuredValues.ReagentValues("B3").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("B3")
@@ -780,7 +780,7 @@ Public Class Calculator
                Next
            End If
 
-           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+           If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0) Then
                filteredRunResults.Reagents.Kminus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                Dim indx As Integer = 0
                For Each MeasureContext In context.FilteredMeasuredValues.ReagentValues("Kminus")

@@ -132,6 +132,11 @@ Public Class CalculatorTests
             values.ReagentValues.Remove("Kminus")
         Next
         Assert.False(Calculate(context).ReagentResults.ContainsKey("Kminus"))
+
+        For Each values In {context.SourceMeasuredValues, context.ProcessedMeasuredValues, context.FilteredMeasuredValues}
+            values.ReagentValues("Kminus") = Nothing
+        Next
+        Assert.False(Calculate(context).ReagentResults.ContainsKey("Kminus"))
     End Sub
 
     <Fact>
