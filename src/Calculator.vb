@@ -1932,8 +1932,8 @@ Public Class Calculator
        ''' Validates one calibration line. It returns False and sets the run to Failure when the
        ''' slope is 0, when |r| is below CorrCoeffMin, or when the efficiency is outside
        ''' EfficiencyMin..EfficiencyMax (both bounds inclusive). On failure, every replicate of the
-       ''' three calibrator levels is marked with the run comment. The three arrays must not be
-       ''' Nothing when a check fails, because For Each over Nothing throws.
+       ''' three calibrator levels is marked with the run comment. A level absent from the run
+       ''' arrives as Nothing and has no replicate to mark.
        ''' </summary>
        Public Function CheckCalibratorsRegression(ByRef lineReg As LinearRegression, constData As ConstData, efficiency As Double, ByRef resultsData As EndResultsData, ByRef calibrators1ResultsData As EndResultData(), ByRef calibrators2ResultsData As EndResultData(), ByRef calibrators3ResultsData As EndResultData()) As Boolean
            ' With a zero slope, -1 / Slope is infinite and the caller's efficiency comes out as
@@ -1993,18 +1993,18 @@ Public Class Calculator
                resultsData.RunComment2 = String.Format("Сбой: {0}.", failure2.ToString)
 
                'устанавливаем по всем калибраторам ошибки
-               For Each calibrator In calibrators1ResultsData
+               For Each calibrator In If(calibrators1ResultsData, New EndResultData() {})
                    ' Every replicate of every level gets the failing flag and the run comment
                    ' text. This overwrites the "OK" written by AddBCalibrationPoints or
                    ' AddKCalibrationPoints.
                    FillError(calibrator, True, resultsData.RunComment1, resultsData.RunComment2)
                Next
 
-               For Each calibrator In calibrators2ResultsData
+               For Each calibrator In If(calibrators2ResultsData, New EndResultData() {})
                    FillError(calibrator, True, resultsData.RunComment1, resultsData.RunComment2)
                Next
 
-               For Each calibrator In calibrators3ResultsData
+               For Each calibrator In If(calibrators3ResultsData, New EndResultData() {})
                    FillError(calibrator, True, resultsData.RunComment1, resultsData.RunComment2)
                Next
            End If
