@@ -1453,8 +1453,8 @@ Public Class Calculator
            ' defaults. Calculate then emits only the status, the comments and zeroed run metrics.
            If Not containsCtValue Then
                resultsData.RunStatus = E_RunStatus.Failure
-               resultsData.RunComment1 = "Сбой расчёта, нет исходных данных"
-               resultsData.RunComment2 = "Failure, there is no source data"
+               resultsData.RunComment1 = "Failure, there is no source data"
+               resultsData.RunComment2 = "Сбой расчёта, нет исходных данных"
 
                Return resultsData
            End If
@@ -1471,8 +1471,8 @@ Public Class Calculator
            ' efficiency are not reported and stay 0.
            If bFailure Then
                resultsData.RunStatus = E_RunStatus.Failure
-               resultsData.RunComment1 = "Сбой калибраторов B1, B2, B3"
-               resultsData.RunComment2 = "Calibrators B1, B2, B3 failure"
+               resultsData.RunComment1 = "Calibrators B1, B2, B3 failure"
+               resultsData.RunComment2 = "Сбой калибраторов B1, B2, B3"
                regressionsRunCheck = False
            Else
                resultsData.Graphs.GreenCalibrationChart.CalibrationLine.K = bLineReg.Slope
@@ -1504,11 +1504,11 @@ Public Class Calculator
            If kFailure Then
                resultsData.RunStatus = E_RunStatus.Failure
                If String.IsNullOrEmpty(resultsData.RunComment1) Then
-                   resultsData.RunComment1 = "Сбой калибраторов K1, K2, K3"
-                   resultsData.RunComment2 = "Calibrators K1, K2, K3 failure"
+                   resultsData.RunComment1 = "Calibrators K1, K2, K3 failure"
+                   resultsData.RunComment2 = "Сбой калибраторов K1, K2, K3"
                Else
-                   resultsData.RunComment1 &= "; Сбой калибраторов K1, K2, K3"
-                   resultsData.RunComment2 &= "; Calibrators K1, K2, K3 failure"
+                   resultsData.RunComment1 &= "; Calibrators K1, K2, K3 failure"
+                   resultsData.RunComment2 &= "; Сбой калибраторов K1, K2, K3"
                End If
                regressionsRunCheck = False
            Else

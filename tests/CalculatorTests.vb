@@ -9,7 +9,7 @@ Public Class CalculatorTests
         Dim result = Calculate(context)
 
         Assert.Equal(E_RunStatus.Failure, result.RunStatus)
-        Assert.Equal("Failure, there is no source data", result.ErrorMessage2)
+        Assert.Equal("Failure, there is no source data", result.ErrorMessage1)
         Assert.Empty(result.ReagentResults)
         Assert.Empty(result.SamplesResults)
     End Sub
@@ -52,7 +52,7 @@ Public Class CalculatorTests
         Dim result = Calculate(context)
 
         Assert.Equal(E_RunStatus.Failure, result.RunStatus)
-        Assert.Equal("Calibrators B1, B2, B3 failure", result.ErrorMessage2)
+        Assert.Equal("Calibrators B1, B2, B3 failure", result.ErrorMessage1)
         Assert.True(result.ReagentResults("B2")(0).TestResults("QuantC").IsError)
         Assert.Equal("Failure", result.ReagentResults("B2")(0).TestResults("QuantC").ErrorMessage1)
         Assert.False(result.ReagentResults("B1")(0).TestResults("QuantC").IsError)
@@ -63,8 +63,8 @@ Public Class CalculatorTests
         SetCt(context, "K3", NoCt, NoCt)
         result = Calculate(context)
 
-        Assert.Equal("Calibrators B1, B2, B3 failure; Calibrators K1, K2, K3 failure", result.ErrorMessage2)
-        Assert.Equal("Сбой калибраторов B1, B2, B3; Сбой калибраторов K1, K2, K3", result.ErrorMessage1)
+        Assert.Equal("Calibrators B1, B2, B3 failure; Calibrators K1, K2, K3 failure", result.ErrorMessage1)
+        Assert.Equal("Сбой калибраторов B1, B2, B3; Сбой калибраторов K1, K2, K3", result.ErrorMessage2)
     End Sub
 
     ''' <summary>
