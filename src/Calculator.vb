@@ -1778,10 +1778,10 @@ Public Class Calculator
        End Sub
 
        Public Function CreateEndResult(measureData As MeasureData) As EndResultData
-           Dim EndResult As New EndResultData
-           FillCt(measureData, EndResult)
+           Dim endResult As New EndResultData
+           FillCt(measureData, endResult)
 
-           Return EndResult
+           Return endResult
        End Function
 
        ''' <summary>
@@ -1808,7 +1808,7 @@ Public Class Calculator
            ' HCV_Ct comes from the yellow channel and VKO_Ct from the green one (see FillCt). The
            ' K line is read with HCV_Ct and the B line with VKO_Ct, and that pairing must be
            ' kept.
-           Dim EndResult As EndResultData = CreateEndResult(measureData)
+           Dim endResult As EndResultData = CreateEndResult(measureData)
 
            ' Without accepted calibration lines no concentration can be derived. In that case
            ' every concentration and result is set to NaN.
@@ -1824,14 +1824,14 @@ Public Class Calculator
                    ' Ct of 26.72, (26.72 - 40) / -3.32 = 4, so the concentration is 10 ^ 4 =
                    ' 10000. A yellow Ct of positive infinity with a negative slope gives 10 ^
                    ' -Infinity, which is 0.
-                   Dim kConcentration As Double = 10 ^ ((EndResult.AdditionalResults.HCV_Ct - kLineReg.Intercept) / kLineReg.Slope)
+                   Dim kConcentration As Double = 10 ^ ((endResult.AdditionalResults.HCV_Ct - kLineReg.Intercept) / kLineReg.Slope)
                    ' This applies the same inversion to the green line fitted from B1..B3. The
                    ' result is the divisor of quantME below, so it sets the scale of every
                    ' reported quantity.
-                   Dim bConcentration As Double = 10 ^ ((EndResult.AdditionalResults.VKO_Ct - bLineReg.Intercept) / bLineReg.Slope)
+                   Dim bConcentration As Double = 10 ^ ((endResult.AdditionalResults.VKO_Ct - bLineReg.Intercept) / bLineReg.Slope)
 
-                   EndResult.AdditionalResults.HCV_Concentration = Math.Round(kConcentration)
-                   EndResult.AdditionalResults.VKO_Concentration = Math.Round(bConcentration)
+                   endResult.AdditionalResults.HCV_Concentration = Math.Round(kConcentration)
+                   endResult.AdditionalResults.VKO_Concentration = Math.Round(bConcentration)
 
                    ' quantME uses the unrounded concentrations, not the rounded ones stored just
                    ' above. Example: an HCV concentration of 10000, a VKO concentration of 20000
@@ -1847,32 +1847,32 @@ Public Class Calculator
                    ' example, when the yellow Ct is positive infinity and kConcentration is
                    ' therefore 0.
                    If quantME = 0 Then
-                       EndResult.QuantME.Result = Double.NaN
-                       EndResult.QuantC.Result = Double.NaN
+                       endResult.QuantME.Result = Double.NaN
+                       endResult.QuantC.Result = Double.NaN
                    ElseIf quantME < 50 Then
-                       EndResult.QuantME.Result = 50
-                       EndResult.QuantME.Prefix = E_DigitalResultPrefix.Less
-                       EndResult.QuantC.Result = 200
-                       EndResult.QuantC.Prefix = E_DigitalResultPrefix.Less
+                       endResult.QuantME.Result = 50
+                       endResult.QuantME.Prefix = E_DigitalResultPrefix.Less
+                       endResult.QuantC.Result = 200
+                       endResult.QuantC.Prefix = E_DigitalResultPrefix.Less
                    ElseIf quantME > 5000000 Then
-                       EndResult.QuantME.Result = 5000000
-                       EndResult.QuantME.Prefix = E_DigitalResultPrefix.more
-                       EndResult.QuantC.Result = 20000000
-                       EndResult.QuantC.Prefix = E_DigitalResultPrefix.more
+                       endResult.QuantME.Result = 5000000
+                       endResult.QuantME.Prefix = E_DigitalResultPrefix.More
+                       endResult.QuantC.Result = 20000000
+                       endResult.QuantC.Prefix = E_DigitalResultPrefix.More
                    Else
-                       EndResult.QuantME.Result = quantME
-                       EndResult.QuantC.Result = quantC
+                       endResult.QuantME.Result = quantME
+                       endResult.QuantC.Result = quantC
                    End If
                End If
            Else
-               EndResult.AdditionalResults.HCV_Concentration = Double.NaN
-               EndResult.AdditionalResults.VKO_Concentration = Double.NaN
+               endResult.AdditionalResults.HCV_Concentration = Double.NaN
+               endResult.AdditionalResults.VKO_Concentration = Double.NaN
 
-               EndResult.QuantME.Result = Double.NaN
-               EndResult.QuantC.Result = Double.NaN
+               endResult.QuantME.Result = Double.NaN
+               endResult.QuantC.Result = Double.NaN
            End If
 
-           Return EndResult
+           Return endResult
        End Function
 
        ''' <summary>
@@ -1881,7 +1881,7 @@ Public Class Calculator
        ''' sample still carries its concentration.
        ''' </summary>
        Public Function CalculateEndResult(measureData As MeasureData, constData As ConstData, bLineReg As LinearRegression, kLineReg As LinearRegression, coeff As Double, isRegressionsRight As Boolean, ByRef quantME As Double, ByRef quantC As Double) As EndResultData
-           Dim EndResult As EndResultData = CalculateEndResultBase(measureData, constData, bLineReg, kLineReg, coeff, isRegressionsRight, quantME, quantC)
+           Dim endResult As EndResultData = CalculateEndResultBase(measureData, constData, bLineReg, kLineReg, coeff, isRegressionsRight, quantME, quantC)
 
            ' When calibration failed, the flags are left as the base calculation produced them.
            ' The failure is carried by the run status instead.
@@ -1891,21 +1891,21 @@ Public Class Calculator
                ' equal to the limit passes. A green Ct of positive infinity always exceeds the
                ' limit and is flagged. If VKOConstraint was absent from the context, it is 0 and
                ' every positive finite Ct is flagged.
-               If EndResult.AdditionalResults.VKO_Ct > constData.VKOConstraint Then
-                   EndResult.QuantME.IsError = True
-                   EndResult.QuantC.IsError = True
+               If endResult.AdditionalResults.VKO_Ct > constData.VKOConstraint Then
+                   endResult.QuantME.IsError = True
+                   endResult.QuantC.IsError = True
 
-                   EndResult.QuantC.ErrorMessage2 = "Концетрация ВКО ниже предельной. Требуется перестановка."
-                   EndResult.QuantC.ErrorMessage1 = "VKO limit value is exceeded. Rearrangement is needed."
-                   EndResult.QuantME.ErrorMessage2 = "Превышено предельное значение концетрации ВКО. Требуется перестановка."
-                   EndResult.QuantME.ErrorMessage1 = "VKO limit value is exceeded. Rearrangement is needed."
+                   endResult.QuantC.ErrorMessage2 = "Концетрация ВКО ниже предельной. Требуется перестановка."
+                   endResult.QuantC.ErrorMessage1 = "VKO limit value is exceeded. Rearrangement is needed."
+                   endResult.QuantME.ErrorMessage2 = "Превышено предельное значение концетрации ВКО. Требуется перестановка."
+                   endResult.QuantME.ErrorMessage1 = "VKO limit value is exceeded. Rearrangement is needed."
                Else
-                   EndResult.QuantME.IsError = False
-                   EndResult.QuantC.IsError = False
+                   endResult.QuantME.IsError = False
+                   endResult.QuantC.IsError = False
                End If
            End If
 
-           Return EndResult
+           Return endResult
        End Function
 
        'Проверка на наличие Kt
