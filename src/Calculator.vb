@@ -2188,7 +2188,7 @@ Public Class Calculator
 
            Public Samples As EndResultData()
            Public Reagents As New ReagentsEndResultsData
-           Public RunStatus As E_RunStatus = 0
+           Public RunStatus As E_RunStatus = E_RunStatus.OK
            Public RunComment1 As String
            Public RunComment2 As String
 
