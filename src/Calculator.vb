@@ -1486,7 +1486,7 @@ Public Class Calculator
                ' -3.3219 gives 10 ^ 0.30103 = 2.0, so the efficiency is 1.00 (each cycle
                ' doubles). Slope -3.5 gives 1.931, so the efficiency is 0.93. The two-place
                ' rounded value is what gets checked against the limits.
-               resultsData.AdditionalResults.Efficiency_VKO = Math.Round(10 ^ ((-1) / (bLineReg.Slope)) - 1, 2)
+               resultsData.AdditionalResults.Efficiency_VKO = Math.Round(10 ^ (-1 / bLineReg.Slope) - 1, 2)
 
                ' This passes the rounded efficiency, so the limits apply to the reported
                ' two-decimal figure.
@@ -1516,7 +1516,7 @@ Public Class Calculator
                resultsData.Graphs.YellowCalibrationChart.CalibrationLine.B = kLineReg.Intercept
 
                resultsData.AdditionalResults.CorrelationCoeff_HCV = Math.Round(Math.Abs(kLineReg.CorrelationCoefficient), 4)
-               resultsData.AdditionalResults.Efficiency_HCV = Math.Round(10 ^ ((-1) / (kLineReg.Slope)) - 1, 2)
+               resultsData.AdditionalResults.Efficiency_HCV = Math.Round(10 ^ (-1 / kLineReg.Slope) - 1, 2)
 
                ' And (not AndAlso) makes the K check run even after a B failure. The K
                ' calibrators then get their own flags, and a failing K check rewrites the run
